@@ -330,6 +330,7 @@ Public Class AccountDataManager
         sprocCommand.Connection.Open()
 
         Dim serviceId As Integer = sprocCommand.ExecuteScalar()
+        service.Id = serviceId
 
         For Each pricing In service.ServicePricing
             sprocCommand = New SqlCommand("InsertServicePricing", Connection)
@@ -349,7 +350,7 @@ Public Class AccountDataManager
         Next
 
         If sprocCommand.Connection.State = ConnectionState.Open Then sprocCommand.Connection.Close()
-
+        service.MarkClean()
 
     End Sub
 
@@ -1708,7 +1709,7 @@ Public Class AccountDataManager
             Dim sprocCommand = New SqlCommand("dbo.UpdateAccountService", Connection)
             sprocCommand.CommandType = CommandType.StoredProcedure
             sprocCommand.Parameters.AddWithValue("@AccountServiceId", accountService.Id)
-            sprocCommand.Parameters.AddWithValue("@AccountId", accountService.AccountId)
+            sprocCommand.Parameters.AddWithValue("@AccountId", accountId)
             sprocCommand.Parameters.AddWithValue("@StatusId", CInt(accountService.ServiceStatus))
             sprocCommand.Parameters.AddWithValue("@ServiceId", accountService.Service.Id)
             sprocCommand.Parameters.AddWithValue("@PaymentMethodId", accountService.PaymentMethod.Id)
@@ -1844,7 +1845,7 @@ Public Class AccountDataManager
             sprocCommand.Connection.Open()
 
             If sprocCommand.ExecuteNonQuery = 0 Then
-                Throw New Exception(String.Format("Failed to update the address {0}", contact.Id))
+                Throw New Exception(String.Format("Failed to update the contact {0}", contact.Id))
             End If
 
             sprocCommand.Connection.Close()
