@@ -4,13 +4,14 @@
 # when it is new or changed (which empties the database), builds and starts the stand-in in the background,
 # and returns once it answers. Run again, it keeps the data and what is already running.
 set -euo pipefail
+export PATH="$PATH:/usr/sbin:/sbin"
 here=$(cd "$(dirname "$0")" && pwd)
 root=$(cd "$here/../.." && pwd)
 port=$(sed -n 's/.*key="Port" value="\([0-9]*\)".*/\1/p' "$here/App.config")
 state="$here/obj"
 mkdir -p "$state"
 
-if ! command -v mariadbd >/dev/null; then
+if ! dpkg -s mariadb-server >/dev/null 2>&1; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mariadb-server >/dev/null
 fi
