@@ -45,8 +45,9 @@ Public Class TdsSession
                 End Select
                 response.Send(_stream)
             Loop
-        Catch ex As IOException
-            ' The client went away.
+        Catch ex As Exception
+            ' The client went away, or MariaDB could not be reached: this connection ends, the stand-in goes on.
+            If Not TypeOf ex Is IOException Then Console.WriteLine(ex.Message)
         Finally
             _mariaDb.Dispose()
             _client.Dispose()

@@ -36,7 +36,6 @@ fi
 if ! (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then
   dotnet build "$here/SqlServerStandIn.vbproj" -nologo -v q -o "$state/run" >/dev/null
   nohup dotnet "$state/run/SqlServerStandIn.dll" > "$state/standin.log" 2>&1 &
-  echo $! > "$state/standin.pid"
   for _ in $(seq 1 120); do
     (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null && break
     sleep 0.5
@@ -44,5 +43,5 @@ if ! (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then
   (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null || { cat "$state/standin.log"; exit 1; }
 fi
 
-echo "SQL Server stand-in up on 127.0.0.1:$port (log: $state/standin.log)."
-echo "To stop it and MariaDB: kill \$(cat $state/standin.pid); service mariadb stop"
+echo "SQL Server stand-in up on 127.0.0.1:$port."
+echo "To stop it and MariaDB: pkill -f SqlServerStandIn.dll; service mariadb stop"
