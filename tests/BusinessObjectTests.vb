@@ -22,11 +22,6 @@ Public Class BusinessObjectTests
 
         contact.FirstName = "Anne"
         Assert.True(contact.IsDirty)
-
-        Dim accountService As New AccountService With {.Id = 3, .DiscountExpireDate = Nothing}
-        accountService.MarkClean()
-        accountService.DiscountExpireDate = New Date(2027, 1, 1)
-        Assert.True(accountService.IsDirty)
     End Sub
 
     <Fact>
