@@ -8,6 +8,7 @@ Public Class TdsResponse
     Public Const UpdateCommand As Integer = &HC5
 
     Private Const PacketSize As Integer = 4096
+    Private Const ServerName = "SQL Server stand-in"
     ' Latin1_General_CI_AS
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
 
@@ -40,11 +41,10 @@ Public Class TdsResponse
         _writer.Write(CByte(0))
         WriteEnvironmentChange(4, PacketSize.ToString())
 
-        Const serverName = "SQL Server stand-in"
         _writer.Write(CByte(&HAD))
-        _writer.Write(CUShort(1 + 4 + 1 + serverName.Length * 2 + 4))
+        _writer.Write(CUShort(1 + 4 + 1 + ServerName.Length * 2 + 4))
         _writer.Write(New Byte() {1, &H74, 0, 0, 4})
-        WriteByteLengthString(serverName)
+        WriteByteLengthString(ServerName)
         _writer.Write(New Byte() {13, 0, 15, &HA1})
 
         WriteDone(&HFD, 0, 0, 0)
@@ -60,14 +60,13 @@ Public Class TdsResponse
 
     ''' <summary>An ERROR token of severity 16, which SqlClient raises as a SqlException.</summary>
     Public Sub WriteError(message As String)
-        Const serverName = "SQL Server stand-in"
         _writer.Write(CByte(&HAA))
-        _writer.Write(CUShort(4 + 1 + 1 + 2 + message.Length * 2 + 1 + serverName.Length * 2 + 1 + 4))
+        _writer.Write(CUShort(4 + 1 + 1 + 2 + message.Length * 2 + 1 + ServerName.Length * 2 + 1 + 4))
         _writer.Write(50000)
         _writer.Write(New Byte() {1, 16})
         _writer.Write(CUShort(message.Length))
         _writer.Write(Encoding.Unicode.GetBytes(message))
-        WriteByteLengthString(serverName)
+        WriteByteLengthString(ServerName)
         WriteByteLengthString(String.Empty)
         _writer.Write(1)
     End Sub
@@ -84,14 +83,16 @@ Public Class TdsResponse
     Public Sub WriteResultSet(reader As MySqlDataReader)
         Dim columns = reader.GetColumnSchema()
         Dim types(reader.FieldCount - 1) As Type
+        Dim scales(reader.FieldCount - 1) As Integer
 
         _writer.Write(CByte(&H81))
         _writer.Write(CUShort(reader.FieldCount))
         For column = 0 To reader.FieldCount - 1
             types(column) = reader.GetFieldType(column)
+            scales(column) = If(columns(column).NumericScale, 0)
             _writer.Write(0) ' user type
             _writer.Write(CUShort(1)) ' nullable
-            WriteTypeInfo(types(column), If(columns(column).NumericScale, 0))
+            WriteTypeInfo(types(column), scales(column))
             WriteByteLengthString(reader.GetName(column))
         Next
 
@@ -99,7 +100,7 @@ Public Class TdsResponse
         While reader.Read()
             _writer.Write(CByte(&HD1))
             For column = 0 To reader.FieldCount - 1
-                WriteValue(types(column), If(columns(column).NumericScale, 0), reader.GetValue(column))
+                WriteValue(types(column), scales(column), reader.GetValue(column))
             Next
             rowCount += 1
         End While
