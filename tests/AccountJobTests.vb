@@ -95,13 +95,13 @@ Public Class AccountJobTests
         Assert.Equal("9 Billing Rd", stored.BillingAddress.Line1)
         Assert.Equal(2, _dataManager.GetPaymentMethodsByAccount(account.Id).Count)
 
-        stored.IsEnabled = False
         stored.CreditCard.ExpMonth = 11
+        stored.CreditCard.ExpYear = 2033
         stored.BillingContact.FirstName = "Billie"
         _dataManager.UpdatePaymentMethod(account.Id, stored)
 
         Dim changed = _dataManager.GetPaymentMethodById(card.Id)
-        Assert.Equal(Tuple.Create(False, 11, "Billie"), Tuple.Create(changed.IsEnabled, changed.CreditCard.ExpMonth, changed.BillingContact.FirstName))
+        Assert.Equal(Tuple.Create(11, 2033, "Billie"), Tuple.Create(changed.CreditCard.ExpMonth, changed.CreditCard.ExpYear, changed.BillingContact.FirstName))
     End Sub
 
     <Fact>

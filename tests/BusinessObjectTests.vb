@@ -25,6 +25,21 @@ Public Class BusinessObjectTests
     End Sub
 
     <Fact>
+    Public Sub ReplacedReferenceOrCardChangeMakesAStoredObjectDirty()
+        Dim accountService As New AccountService With {.Id = 3, .Service = New Service(1)}
+        accountService.MarkClean()
+        accountService.Service = New Service(1)
+        Assert.False(accountService.IsDirty)
+        accountService.Service = New Service(2)
+        Assert.True(accountService.IsDirty)
+
+        Dim paymentMethod As New PaymentMethod(4)
+        paymentMethod.MarkClean()
+        paymentMethod.CreditCard.ExpYear = 2033
+        Assert.True(paymentMethod.IsDirty)
+    End Sub
+
+    <Fact>
     Public Sub InvoiceTotalFollowsTheLineItems()
         Dim invoice As New Invoice(5) With {.InvoiceMonthlyTotal = 99D}
         Assert.Equal(0D, invoice.InvoiceTotal)
