@@ -230,6 +230,7 @@ CREATE PROCEDURE InsertServicePricing(ServiceId INT, Price DECIMAL(12,2), Descri
 BEGIN
     INSERT INTO ServicePricing (ServiceId, Price, Description, BSCDescription, `Count`, Operator)
     VALUES (ServiceId, Price, Description, BSCDescription, `Count`, Operator);
+    SELECT LAST_INSERT_ID() AS Id;
 END //
 
 -- A contact manages an account once; UpdateAccount hands every manager to this again.

@@ -345,7 +345,7 @@ Public Class AccountDataManager
             sprocCommand.Parameters.AddWithValue("@Count", If(pricing.Count > 0, pricing.Count, 1))
             sprocCommand.Parameters.AddWithValue("@Operator", pricing.PricingOperator)
 
-            sprocCommand.ExecuteNonQuery()
+            pricing.Id = sprocCommand.ExecuteScalar()
             sprocCommand.Connection.Close()
         Next
 
@@ -373,7 +373,7 @@ Public Class AccountDataManager
         sprocCommand.Parameters.AddWithValue("@Count", If(servicePricing.Count > 0, servicePricing.Count, 1))
         sprocCommand.Parameters.AddWithValue("@Operator", servicePricing.PricingOperator)
 
-        sprocCommand.ExecuteNonQuery()
+        servicePricing.Id = sprocCommand.ExecuteScalar()
 
         If needsClearing Then
             sprocCommand.Connection.Close()
@@ -417,7 +417,7 @@ Public Class AccountDataManager
 
 #Region "Retrieval"
 
-    Private Shared _connection As SqlConnection = Nothing
+    <ThreadStatic> Private Shared _connection As SqlConnection = Nothing
     Private Shared ReadOnly Property Connection() As SqlConnection
         Get
 
@@ -485,9 +485,11 @@ Public Class AccountDataManager
             sprocReader.Close()
             sprocCommand.Connection.Close()
 
-            GetLineItems(invoice)
-            invoice.Transactions = GetTransactions(invoice.Id)
-            invoice.Account = RetrieveAccountById(invoiceAccountId)
+            If invoice IsNot Nothing Then
+                GetLineItems(invoice)
+                invoice.Transactions = GetTransactions(invoice.Id)
+                invoice.Account = RetrieveAccountById(invoiceAccountId)
+            End If
 
 
         Catch ex As Exception
@@ -500,6 +502,7 @@ Public Class AccountDataManager
             If sprocReader IsNot Nothing Then
                 sprocReader.Close()
             End If
+            Throw
         End Try
 
         Return invoice
@@ -575,7 +578,7 @@ Public Class AccountDataManager
             If sprocReader IsNot Nothing Then
                 sprocReader.Close()
             End If
-
+            Throw
         End Try
 
         Return invoiceList
@@ -637,6 +640,7 @@ Public Class AccountDataManager
             If sprocReader IsNot Nothing Then
                 sprocReader.Close()
             End If
+            Throw
         End Try
 
         For Each item In lineItems
@@ -708,7 +712,7 @@ Public Class AccountDataManager
             If sprocReader IsNot Nothing Then
                 sprocReader.Close()
             End If
-
+            Throw
         End Try
 
         Return transactions

@@ -19,7 +19,7 @@ Public Class CatalogJobTests
 
     <Fact>
     Public Sub UpdateServiceStoresItsFieldsAndPricing()
-        Dim service = _dataManager.GetServiceById(StoredService("Video").Id)
+        Dim service = StoredService("Video")
         service.ServiceName = "Video HD"
         service.BillingCycle = BillingCycle.Yearly
         service.IsDisabled = True

@@ -50,6 +50,7 @@ Public Class InvoiceJobTests
         Dim stored = Assert.Single(open)
         Assert.Equal(Tuple.Create(due.Id, 25.75D, 2, "Pendant"), Tuple.Create(stored.Id, stored.InvoiceMonthlyTotal, stored.LineItems.Count, stored.Account.CompanyName))
         Assert.Equal("GW-1", Assert.Single(stored.Transactions).GatewayTransactionId)
+        Assert.Throws(Of SqlTypes.SqlTypeException)(Function() _dataManager.GetOpenInvoices(Nothing))
     End Sub
 
     <Fact>
@@ -85,6 +86,8 @@ Public Class InvoiceJobTests
         Dim stored = _dataManager.GetTransactions(invoice.Id).Last()
         Assert.Equal(Tuple.Create(transaction.Id, "Declined", "GW-9", TransactionType.Charge, New Date(2026, 12, 4, 10, 30, 0), False, 25.75D),
             Tuple.Create(stored.Id, stored.Description, stored.GatewayTransactionId, stored.TransactionType, stored.TransactionDate, stored.IsSuccessful, stored.TransactionAmount))
-        Assert.Equal(2, _dataManager.GetTransactions(invoice.Id).Count)
+        Dim counts(19) As Integer
+        Parallel.For(0, counts.Length, Sub(i) counts(i) = _dataManager.GetTransactions(invoice.Id).Count)
+        Assert.All(counts, Sub(count) Assert.Equal(2, count))
     End Sub
 End Class

@@ -1,4 +1,4 @@
-' The tests share one database and AccountDataManager's one shared connection: they run one at a time.
+' The tests share one database: they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>Objects as a caller builds them, and stored ones the job tests start from.</summary>
