@@ -12,7 +12,7 @@ Public Class Account
     Public Property CompanyAddress As Address
     Public Property MailingAddress As Address
     Public Property CompanyContact As Contact
-    Public Property GateWayGroupId As Integer
+    Public Property GatewayGroupId As Integer
     Public Property GatewayCustomerId As Integer
     Public Property QuickBooksAccountId As String
     Public Property UserName As String

@@ -136,7 +136,7 @@ Public Class AccountDataManager
         sprocCommand.Parameters.AddWithValue("@CompanyName", account.CompanyName)
         sprocCommand.Parameters.AddWithValue("@CompanyAddressId", account.CompanyAddress.Id)
         sprocCommand.Parameters.AddWithValue("@MailingAddressId", account.MailingAddress.Id)
-        sprocCommand.Parameters.AddWithValue("@GatewayGroupId", account.GateWayGroupId)
+        sprocCommand.Parameters.AddWithValue("@GatewayGroupId", account.GatewayGroupId)
         sprocCommand.Parameters.AddWithValue("@GatewayCustomerId", account.GatewayCustomerId)
         sprocCommand.Parameters.AddWithValue("@QBAccountId", account.QuickBooksAccountId)
         sprocCommand.Parameters.AddWithValue("@CompanyContactId", account.CompanyContact.Id)
@@ -755,7 +755,7 @@ Public Class AccountDataManager
                 End If
 
                 If sprocReader("GatewayGroupId") IsNot Nothing Then
-                    account.GateWayGroupId = Convert.ToInt32(sprocReader("GatewayGroupId").ToString)
+                    account.GatewayGroupId = Convert.ToInt32(sprocReader("GatewayGroupId").ToString)
                 End If
 
                 If sprocReader("GatewayCustomerId") IsNot Nothing Then
@@ -1543,7 +1543,7 @@ Public Class AccountDataManager
             sprocCommand.Parameters.AddWithValue("@CompanyName", account.CompanyName)
             sprocCommand.Parameters.AddWithValue("@CompanyAddressId", account.CompanyAddress.Id)
             sprocCommand.Parameters.AddWithValue("MailingAddressId", account.MailingAddress.Id)
-            sprocCommand.Parameters.AddWithValue("GatewayGroupId", account.GateWayGroupId)
+            sprocCommand.Parameters.AddWithValue("GatewayGroupId", account.GatewayGroupId)
             sprocCommand.Parameters.AddWithValue("GatewayCustomerId", account.GatewayCustomerId)
             sprocCommand.Parameters.AddWithValue("QBAccountId", account.QuickBooksAccountId)
             sprocCommand.Parameters.AddWithValue("CompanyContactId", account.CompanyContact.Id)

@@ -30,7 +30,7 @@ Public Class AccountJobTests
         Dim stored = _dataManager.RetrieveAccountById(account.Id)
 
         Assert.Equal(Tuple.Create("Globex", 4, 5, "QBA-1", "ann", "secret"),
-            Tuple.Create(stored.CompanyName, stored.GateWayGroupId, stored.GatewayCustomerId, stored.QuickBooksAccountId, stored.UserName, stored.Password))
+            Tuple.Create(stored.CompanyName, stored.GatewayGroupId, stored.GatewayCustomerId, stored.QuickBooksAccountId, stored.UserName, stored.Password))
         Assert.Equal(Tuple.Create(account.CompanyAddress.Id, "1 Main St", "Suite 2", "Springfield", "IL", "62701", "USA"),
             Tuple.Create(stored.CompanyAddress.Id, stored.CompanyAddress.Line1, stored.CompanyAddress.Line2, stored.CompanyAddress.City,
                 stored.CompanyAddress.State, stored.CompanyAddress.ZipCode, stored.CompanyAddress.Country))

@@ -42,7 +42,7 @@ Public Module TestData
     ''' <summary>An account with its addresses, contact and one service of a new catalog service, stored.</summary>
     Public Function StoredAccount(companyName As String) As Account
         Dim account As New Account With {.CompanyName = companyName, .CompanyAddress = NewAddress("1 Main St"),
-            .MailingAddress = NewAddress("PO Box 5"), .CompanyContact = NewContact("Ann"), .GateWayGroupId = 4,
+            .MailingAddress = NewAddress("PO Box 5"), .CompanyContact = NewContact("Ann"), .GatewayGroupId = 4,
             .GatewayCustomerId = 5, .QuickBooksAccountId = "QBA-1", .UserName = "ann", .Password = "secret"}
         account.AccountServices.Add(NewAccountService(StoredService(companyName & " hosting"), "first"))
         Call New AccountDataManager().InsertAccount(account)
