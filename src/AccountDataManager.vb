@@ -357,11 +357,11 @@ Public Class AccountDataManager
     Private Sub InsertServicePricing(ByRef servicePricing As ServicePricing, serviceId As Integer)
 
         Dim sprocCommand = New SqlCommand("dbo.InsertServicePricing", Connection)
-        Dim needsClearing As Boolean = False
+        Dim needsClosing As Boolean = False
 
         If sprocCommand.Connection.State = ConnectionState.Closed Then
             sprocCommand.Connection.Open()
-            needsClearing = True
+            needsClosing = True
         End If
 
         sprocCommand.CommandType = CommandType.StoredProcedure
@@ -375,7 +375,7 @@ Public Class AccountDataManager
 
         servicePricing.Id = sprocCommand.ExecuteScalar()
 
-        If needsClearing Then
+        If needsClosing Then
             sprocCommand.Connection.Close()
         End If
 
@@ -1679,11 +1679,11 @@ Public Class AccountDataManager
     Private Sub UpdateServicePricing(ByRef servicePricing As ServicePricing, serviceId As Integer)
 
         Dim sprocCommand = New SqlCommand("dbo.UpdateServicePricing", Connection)
-        Dim needsClearing As Boolean = False
+        Dim needsClosing As Boolean = False
 
         If sprocCommand.Connection.State = ConnectionState.Closed Then
             sprocCommand.Connection.Open()
-            needsClearing = True
+            needsClosing = True
         End If
 
         sprocCommand.CommandType = CommandType.StoredProcedure
@@ -1696,7 +1696,7 @@ Public Class AccountDataManager
         sprocCommand.Parameters.AddWithValue("@Operator", servicePricing.PricingOperator)
         sprocCommand.ExecuteNonQuery()
 
-        If needsClearing Then
+        If needsClosing Then
             sprocCommand.Connection.Close()
         End If
     End Sub
