@@ -588,7 +588,6 @@ Public Class AccountDataManager
 
         Dim sprocCommand = New SqlCommand("dbo.GetLineItems", New SqlConnection(_connectionString))
         Dim lineItems = New List(Of LineItem)()
-        Dim lineItemId As Integer
         Dim sprocReader As SqlDataReader = Nothing
         Dim accountServiceIds As New Dictionary(Of Integer, Integer)
         Dim paymentMethodId As Integer = 0
@@ -602,8 +601,7 @@ Public Class AccountDataManager
             sprocReader = sprocCommand.ExecuteReader()
 
             While sprocReader.Read()
-                lineItemId = Convert.ToInt32(sprocReader("LineItemId"))
-                Dim lineItem = New LineItem(lineItemId.ToString)
+                Dim lineItem = New LineItem(Convert.ToInt32(sprocReader("LineItemId")))
                 lineItem.Price = Convert.ToDecimal(sprocReader("ItemPrice").ToString())
                 accountServiceIds.Add(lineItem.Id, Convert.ToInt32(sprocReader("AccountServiceId").ToString))
                 If sprocReader("PaymentMethodId") IsNot DBNull.Value Then
@@ -949,8 +947,6 @@ Public Class AccountDataManager
         sprocCommand.Connection.Open()
 
         sprocReader = sprocCommand.ExecuteReader()
-
-        Dim contactIds As New List(Of Integer)
 
         While sprocReader.Read
 
@@ -1780,7 +1776,6 @@ Public Class AccountDataManager
                 sprocCommand.Parameters.AddWithValue("@ExpireDate", DBNull.Value)
                 sprocCommand.Parameters.AddWithValue("@RoutingNumber", paymentMethod.VirtualCheck.RoutingNumber)
             Else
-                Dim fullCardNumber = paymentMethod.CreditCard.MaskedCardNumber
                 sprocCommand.Parameters.AddWithValue("@CCLastFour", paymentMethod.CreditCard.MaskedCardNumber.Substring(paymentMethod.CreditCard.MaskedCardNumber.Length - 4, 4))
                 sprocCommand.Parameters.AddWithValue("@ExpireDate", New Date(paymentMethod.CreditCard.ExpYear, paymentMethod.CreditCard.GetTwoDigitMonth, 1))
                 sprocCommand.Parameters.AddWithValue("@AccountType", DBNull.Value)
@@ -1813,8 +1808,8 @@ Public Class AccountDataManager
             sprocCommand.Parameters.AddWithValue("@City", address.City)
             sprocCommand.Parameters.AddWithValue("@State", address.State)
             sprocCommand.Parameters.AddWithValue("@Zip", address.ZipCode)
-            sprocCommand.Parameters.AddWithValue("@Latitude", IIf(String.IsNullOrEmpty(CStr(address.Latitude)), DBNull.Value, address.Latitude))
-            sprocCommand.Parameters.AddWithValue("@Longitude", IIf(String.IsNullOrEmpty(CStr(address.Longitude)), DBNull.Value, address.Longitude))
+            sprocCommand.Parameters.AddWithValue("@Latitude", IIf(String.IsNullOrEmpty(address.Latitude), DBNull.Value, address.Latitude))
+            sprocCommand.Parameters.AddWithValue("@Longitude", IIf(String.IsNullOrEmpty(address.Longitude), DBNull.Value, address.Longitude))
             sprocCommand.Parameters.AddWithValue("@Country", address.Country)
 
             sprocCommand.Connection.Open()
