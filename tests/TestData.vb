@@ -1,7 +1,7 @@
 ' The tests share one database: they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>Objects as a caller builds them, and stored ones the job tests start from.</summary>
+''' <summary>Objects as a caller builds them, and stored ones the tests start from.</summary>
 Public Module TestData
 
     Public Function NewAddress(line1 As String) As Address

@@ -1,5 +1,5 @@
-''' <summary>Jobs 7 and 8 of JOBS.md: the service catalog and its pricing.</summary>
-Public Class CatalogJobTests
+''' <summary>The service catalog and its pricing.</summary>
+Public Class CatalogTests
     Private ReadOnly _dataManager As New AccountDataManager()
 
     <Fact>

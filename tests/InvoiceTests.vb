@@ -1,5 +1,5 @@
-''' <summary>Jobs 10 to 14 of JOBS.md: invoices, their line items and payment transactions.</summary>
-Public Class InvoiceJobTests
+''' <summary>Invoices, their line items and payment transactions.</summary>
+Public Class InvoiceTests
     Private ReadOnly _dataManager As New AccountDataManager()
 
     <Fact>

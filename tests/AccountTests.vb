@@ -1,5 +1,5 @@
-''' <summary>Jobs 1 to 6, 9 and 15 of JOBS.md: accounts, their services, payment methods, addresses, contacts and managers.</summary>
-Public Class AccountJobTests
+''' <summary>Accounts, their services, payment methods, addresses, contacts and managers.</summary>
+Public Class AccountTests
     Private ReadOnly _dataManager As New AccountDataManager()
 
     <Fact>
